@@ -1,0 +1,1 @@
+<% ' Placeholder for webroot.admin\translate.asp, the NAS's mended admin page, which is not in this project. %>
