@@ -217,6 +217,7 @@ Module Module1
             ' On any failure the message is printed and the function returns Nothing, which the
             ' version check treats as not applicable.
             GetSoftwareVersion = regKey.GetValue("Version") 'Read current version
+            regKey.Close()
         Catch ex As Exception
             Console.WriteLine(ex.Message)
         End Try
@@ -251,12 +252,15 @@ Module Module1
             ' Modify registry
             regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\W3SVC", True) 'Open Key
             regKey.SetValue("Start", 2) ' Set WWW service to AUTO
+            regKey.Close()
 
             regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\MSFtpsvc", True) 'Open Key
             regKey.SetValue("Start", 2) ' Set FTP service to AUTO
+            regKey.Close()
 
             regKey = Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\NASLoader", True) 'Open Key
             regKey.SetValue("Start", 2) ' Set NASLoader service to AUTO
+            regKey.Close()
 
             regKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\GarvoFen\NAS", True) 'Open Key
             regKey.SetValue("exec", "") 'Set as disabled
