@@ -36,12 +36,12 @@ Public Class PatchTests
     End Function
 
     Private Function Value(ByVal key As String, ByVal name As String) As String
-        Dim values = XElement.Load(Path.Combine(Nas, "registry/LocalMachine", key, "values.xml"))
+        Dim values = XElement.Load(InNas("registry/LocalMachine/" & key & "/values.xml"))
         Return values.Elements("value").Where(Function(v) v.@name = name).Select(Function(v) v.Value).SingleOrDefault()
     End Function
 
     Private Function Running() As String()
-        Return Directory.GetFiles(Path.Combine(Nas, "running")).Select(AddressOf Path.GetFileName).ToArray()
+        Return Directory.GetFiles(InNas("running")).Select(AddressOf Path.GetFileName).ToArray()
     End Function
 
     ' net start and EDShutdown are started without waiting, so their results may come after the patch exits.
