@@ -22,14 +22,14 @@ Module Module1
     Sub Main()
         SoftwareVersion = GetSoftwareVersion()
 
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\lib\shares_lib.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\lib\users_lib.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\lib\groups_lib.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\users.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\shares.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\groups.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\translate.asp")
-        SystemFiles.Add("C:\GarvoFen\NAS\webroot.admin\lib\utils_lib.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_LIB_PATH & "shares_lib.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_LIB_PATH & "users_lib.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_LIB_PATH & "groups_lib.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_PATH & "users.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_PATH & "shares.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_PATH & "groups.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_PATH & "translate.asp")
+        SystemFiles.Add(WEBROOT_ADMIN_LIB_PATH & "utils_lib.asp")
 
         ' The lib folder is listed separately because GetFiles does not look into subfolders.
         OldFiles.Add(WEBROOT_ADMIN_PATH)
@@ -116,14 +116,14 @@ Module Module1
         ' Any copy failure stops the remaining copies and restarts services without a reboot.
         ' Files already copied stay, and the renamed originals remain as .old.
         Try
-            CopyFile("shares_lib.asp", "C:\GarvoFen\NAS\webroot.admin\lib\shares_lib.asp")
-            CopyFile("users_lib.asp", "C:\GarvoFen\NAS\webroot.admin\lib\users_lib.asp")
-            CopyFile("groups_lib.asp", "C:\GarvoFen\NAS\webroot.admin\lib\groups_lib.asp")
-            CopyFile("utils_lib.asp", "C:\GarvoFen\NAS\webroot.admin\lib\utils_lib.asp")
-            CopyFile("translate.asp", "C:\GarvoFen\NAS\webroot.admin\translate.asp")
-            CopyFile("users.asp", "C:\GarvoFen\NAS\webroot.admin\users.asp")
-            CopyFile("groups.asp", "C:\GarvoFen\NAS\webroot.admin\groups.asp")
-            CopyFile("shares.asp", "C:\GarvoFen\NAS\webroot.admin\shares.asp")
+            CopyFile("shares_lib.asp", WEBROOT_ADMIN_LIB_PATH & "shares_lib.asp")
+            CopyFile("users_lib.asp", WEBROOT_ADMIN_LIB_PATH & "users_lib.asp")
+            CopyFile("groups_lib.asp", WEBROOT_ADMIN_LIB_PATH & "groups_lib.asp")
+            CopyFile("utils_lib.asp", WEBROOT_ADMIN_LIB_PATH & "utils_lib.asp")
+            CopyFile("translate.asp", WEBROOT_ADMIN_PATH & "translate.asp")
+            CopyFile("users.asp", WEBROOT_ADMIN_PATH & "users.asp")
+            CopyFile("groups.asp", WEBROOT_ADMIN_PATH & "groups.asp")
+            CopyFile("shares.asp", WEBROOT_ADMIN_PATH & "shares.asp")
         Catch ex As Exception
             Console.WriteLine("Error: " & ex.Message)
             Console.WriteLine("")
