@@ -166,7 +166,7 @@ Module Module1
 
     Private Function ExtractFile(ByVal sourceFile As String, ByVal destinationFile As String) As Boolean
         Try
-            Dim sAssymblyName As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name.ToString
+            Dim sAssymblyName As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
             Dim resStream As Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(sAssymblyName & "." & sourceFile)
 
             Dim fs As New FileStream(destinationFile, FileMode.Create, FileAccess.ReadWrite)
@@ -191,7 +191,7 @@ Module Module1
 
         Console.Write("Copying " & embeddedFileName & " to " & destinationFilePath & "...")
 
-        sAssymblyName = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name.ToString
+        sAssymblyName = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
         ' The resource name is the assembly name, a dot, then the file name. For example, assembly
         ' "A" and "users.asp" give "A.users.asp".
         resStream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(sAssymblyName & "." & embeddedFileName)
