@@ -140,14 +140,14 @@ Module Module1
         CleanUp(True)
     End Sub
 
-    Private Sub RunCommand(ByVal filePath As String, ByVal arguments As String, Optional ByVal shellExecute As Boolean = True)
+    Private Sub RunCommand(ByVal filePath As String, ByVal arguments As String, Optional ByVal redirectOutput As Boolean = True)
         Dim procStartInfo As New ProcessStartInfo(filePath)
         Dim p As Process
         Dim strReader As StreamReader
         Dim results As String
 
         procStartInfo.Arguments = arguments
-        procStartInfo.RedirectStandardOutput = shellExecute
+        procStartInfo.RedirectStandardOutput = redirectOutput
         procStartInfo.WindowStyle = ProcessWindowStyle.Hidden
         procStartInfo.UseShellExecute = False
 
